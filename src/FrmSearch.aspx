@@ -1,7 +1,7 @@
 <%@ Page Language="vb" AutoEventWireup="false" CodeBehind="FrmSearch.aspx.vb" Inherits="UI.AdminVerify.Web.FrmSearch" %>
 <%@ Register Assembly="ComponentArt.Web.UI" Namespace="ComponentArt.Web.UI" TagPrefix="ComponentArt" %>
 <html>
-<head><title>批次審核查詢</title></head>
+<head><meta http-equiv="Content-Type" content="text/html; charset=utf-8" /><title>批次審核查詢</title></head>
 <body>
     <form id="form1" runat="server">
         <table>

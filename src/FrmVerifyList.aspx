@@ -1,7 +1,7 @@
 <%@ Page Language="vb" AutoEventWireup="false" CodeBehind="FrmVerifyList.aspx.vb" Inherits="UI.AdminVerify.Web.FrmVerifyList" %>
 <%@ Register Assembly="ComponentArt.Web.UI" Namespace="ComponentArt.Web.UI" TagPrefix="ComponentArt" %>
 <html>
-<head><title>批次審核列表</title></head>
+<head><meta http-equiv="Content-Type" content="text/html; charset=utf-8" /><title>批次審核列表</title></head>
 <body>
     <form id="form1" runat="server">
         <asp:Label ID="Label2" runat="server" Text="審核日期" />

@@ -40,6 +40,7 @@ Public Class PageTests
         Web.SignIn("5", "")
         Dim page = Web.Get("FrmSearch.aspx?mod=5&RejectFun=")
         Dim form = Site.Fields(page)
+        Assert.Contains("charset=utf-8", page)
         Assert.Equal("115/12/01", form("TBBDate"))
         Assert.Equal("115/12/31", form("TBEDate"))
         Assert.Equal("D01", Options(page, "DDLBgtDep"))
