@@ -57,41 +57,47 @@ Module Program
                 Dim type As Byte
                 Dim msg = ReadMessage(stream, type, status)
                 If msg Is Nothing Then Exit Do
-                If (status And &H18) <> 0 AndAlso inTran Then  ' reset connection: drop an open transaction
-                    Exec(db, "ROLLBACK")
-                    inTran = False
-                End If
                 Dim w As New TdsWriter
-                Select Case type
-                    Case &H12
-                        w.PreLogin()
-                    Case &H10
-                        db = OpenDb()
-                        w.LoginAck()
-                    Case &H1
-                        RunStatement(db, Encoding.Unicode.GetString(msg, SkipHeaders(msg), msg.Length - SkipHeaders(msg)), New List(Of SqliteParameter), w, False)
-                    Case &H3
-                        Dim rd As New TdsReader(msg, SkipHeaders(msg))
-                        Dim sql As String = Nothing
-                        Dim pars = rd.ReadRpc(sql)
-                        RunStatement(db, sql, pars, w, True)
-                    Case &HE
-                        Dim kind = BitConverter.ToUInt16(msg, SkipHeaders(msg))
-                        Select Case kind
-                            Case 5
-                                Exec(db, "BEGIN")
-                                inTran = True
-                            Case 7
-                                Exec(db, "COMMIT")
-                                inTran = False
-                            Case 8
-                                Exec(db, "ROLLBACK")
-                                inTran = False
-                        End Select
-                        w.Transaction(kind)
-                    Case &H6
-                        w.Done(&H20, 0, False)
-                End Select
+                Try
+                    If (status And &H18) <> 0 AndAlso inTran Then  ' reset connection: drop an open transaction
+                        inTran = False
+                        Exec(db, "ROLLBACK")
+                    End If
+                    Select Case type
+                        Case &H12
+                            w.PreLogin()
+                        Case &H10
+                            db = OpenDb()
+                            w.LoginAck()
+                        Case &H1
+                            RunStatement(db, Encoding.Unicode.GetString(msg, SkipHeaders(msg), msg.Length - SkipHeaders(msg)), New List(Of SqliteParameter), w, False)
+                        Case &H3
+                            Dim rd As New TdsReader(msg, SkipHeaders(msg))
+                            Dim sql As String = Nothing
+                            Dim pars = rd.ReadRpc(sql)
+                            RunStatement(db, sql, pars, w, True)
+                        Case &HE
+                            Dim kind = BitConverter.ToUInt16(msg, SkipHeaders(msg))
+                            Select Case kind
+                                Case 5
+                                    Exec(db, "BEGIN")
+                                    inTran = True
+                                Case 7
+                                    Exec(db, "COMMIT")
+                                    inTran = False
+                                Case 8
+                                    Exec(db, "ROLLBACK")
+                                    inTran = False
+                            End Select
+                            w.Transaction(kind)
+                        Case &H6
+                            w.Done(&H20, 0, False)
+                    End Select
+                Catch ex As Exception When Not TypeOf ex Is IOException  ' a message it can't read or run: answered as an error
+                    w = New TdsWriter
+                    w.ErrorToken(ex.Message)
+                    w.Done(&H2, 0, False)
+                End Try
                 w.Send(stream)
             Loop
         Catch ex As IOException
