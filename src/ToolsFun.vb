@@ -13,9 +13,8 @@ Namespace Global.ToolsFun
             For Each MyRow As DataRow In parDT.Rows
                 parDDL.Items.Add(New ListItem(MyRow("Name") & "", MyRow("Code") & ""))
             Next
-            If _RemainItems AndAlso FindIdx(parDDL.Items, strOldValue, False) > -1 Then
-                parDDL.SelectedIndex = FindIdx(parDDL.Items, strOldValue, False)
-            End If
+            Dim intIdx As Integer = FindIdx(parDDL.Items, strOldValue, False)
+            If _RemainItems AndAlso intIdx > -1 Then parDDL.SelectedIndex = intIdx
         End Sub
 
         Public Function FindIdx(ByVal parItems As ListItemCollection, ByVal parValue As String, ByVal parByText As Boolean) As Integer
