@@ -220,6 +220,7 @@ Public Class FrmSearch
     Protected Sub DDLBgtDep_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles DDLBgtDep.SelectedIndexChanged
         LoadPlanData()
         LoadOulData()
+        LoadStaffData()
     End Sub
 
     Protected Sub DDLPlan_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles DDLPlan.SelectedIndexChanged

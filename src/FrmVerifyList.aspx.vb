@@ -36,12 +36,12 @@ Public Class FrmVerifyList
         strPrePayFlag = Server.HtmlEncode(Request.QueryString("acvPrePayFlag"))
         strStaffCode = Server.HtmlEncode(Request.QueryString("acmEmpNo"))
         strWorkUserName = Server.HtmlEncode(Request.QueryString("StaffName"))
-        strAcmWordNum = Server.HtmlEncode(Request.QueryString("AcmWordNum"))
+        strAcmWordNum = Request.QueryString("AcmWordNum")
         strPassFlag = Server.HtmlEncode(Request.QueryString("PassFlag"))
-        strAcmMemo = Server.HtmlEncode(Request.QueryString("AcmMemo"))
+        strAcmMemo = Request.QueryString("AcmMemo")
         strVisaStage = Server.HtmlEncode(Request.QueryString("VisaStage"))
         strAcmKidNum = Server.HtmlEncode(Request.QueryString("acmKidNum"))
-        intOulYear = Server.HtmlEncode(Request.QueryString("OulYear"))
+        intOulYear = Val(Server.HtmlEncode(Request.QueryString("OulYear")))
         strAcmEmpNo = Server.HtmlEncode(Request.QueryString("acmEmpNo"))
         strModFlag = Server.HtmlEncode(Request.QueryString("mod"))
         strBatchRejectFlag = Server.HtmlEncode(Request.QueryString("RejectFun")) & ""
@@ -779,7 +779,7 @@ Public Class FrmVerifyList
 
                                                 Call DB.BaseSql.DAT.PayVisaToAccData.DeleteAccVisaData(intDefYear, _
                                                                           DataGrid1.Items(i).Cells(3).Text, 0, 0, _
-                                                                          intDefYear, intAcpPayNo, 0, _
+                                                                          intAcpPayYear, intAcpPayNo, 0, _
                                                                           MyComm, MyConn, MyTrans)
                                             End If
                                             '-- 更新會計註記
@@ -789,7 +789,7 @@ Public Class FrmVerifyList
                                                 -1, -1, -1, MyRejectInfo, MyConn, MyComm, MyTrans, Nothing)
 
                                             DB.BaseSql.DAT.BasePayMDL.UpdateAccPassFlag(
-                                                "actPay", intDefYear, Val(DataGrid1.Items(i).Cells(3).Text), intDefYear, intAcpPayNo,
+                                                "actPay", intDefYear, Val(DataGrid1.Items(i).Cells(3).Text), intAcpPayYear, intAcpPayNo,
                                                 "0", Nothing, -1, 0, MyRejectInfo, strLoginUserName,
                                                 -1, 0, MyConn, MyComm, MyTrans, Nothing)
 
@@ -806,12 +806,12 @@ Public Class FrmVerifyList
 
                                                 Call DB.BaseSql.DAT.PayVisaToAccData.DeleteAccVisaData(intDefYear, _
                                                          DataGrid1.Items(i).Cells(3).Text, 0, 0, _
-                                                         intDefYear, intAcpPayNo, 0, _
+                                                         intAcpPayYear, intAcpPayNo, 0, _
                                                          MyComm, MyConn, MyTrans)
                                             End If
                                             '-- 更新帳務資料狀態註記
                                             DB.BaseSql.DAT.BasePayMDL.UpdateAccPassFlag(
-                                                "actPay", intDefYear, Val(DataGrid1.Items(i).Cells(3).Text), intDefYear, intAcpPayNo,
+                                                "actPay", intDefYear, Val(DataGrid1.Items(i).Cells(3).Text), intAcpPayYear, intAcpPayNo,
                                                 "0", Nothing, -1, 0, MyRejectInfo, strLoginUserName,
                                                 -1, 0, MyConn, MyComm, MyTrans, Nothing)
 
@@ -835,7 +835,7 @@ Public Class FrmVerifyList
                                 Case "5"
                                     DB.BaseSql.DAT.BaseAct.UpdateAcmUnitPassFlag(
                                         "actMain", intDefYear, Val(DataGrid1.Items(i).Cells(3).Text), "0", Nothing, strLoginUserName,
-                                        0, -1, -1, MyRejectInfo, Nothing, Nothing, Nothing, Nothing)
+                                        0, -1, -1, MyRejectInfo, MyConn, MyComm, MyTrans, Nothing)
 
                             End Select
                         End If
@@ -844,6 +844,7 @@ Public Class FrmVerifyList
                     ' << 提交資料庫異動 >>
                     MyTrans.Commit()
                     ToolsFun.WebMsgFun.Show("退件成功。")
+                    Call LoadGrid1Data()
 
                 Catch ex As Exception
                     MyTrans.Rollback()
@@ -1038,7 +1039,7 @@ Public Class FrmVerifyList
 
                                                 Call DB.BaseSql.DAT.PayVisaToAccData.DeleteAccVisaData(intDefYear, _
                                                              Val(DataGrid1.Items(i).Cells(3).Text), 0, 0, _
-                                                             intDefYear, 1, 0, _
+                                                             intAcpPayYear, intAcpPayNo, 0, _
                                                              MyComm, MyConn, MyTrans)
                                             End If
 
@@ -1048,7 +1049,7 @@ Public Class FrmVerifyList
                                                 -1, -1, -1, strUpdateMemo, MyConn, MyComm, MyTrans, Nothing)
 
                                             DB.BaseSql.DAT.BasePayMDL.UpdateAccPassFlag(
-                                                "actPay", intDefYear, Val(DataGrid1.Items(i).Cells(3).Text), intDefYear, 1,
+                                                "actPay", intDefYear, Val(DataGrid1.Items(i).Cells(3).Text), intAcpPayYear, intAcpPayNo,
                                                 IIf(ChkSelect.Checked = True, "1", "0"), strUnitPassDate, -1, 0, strUpdateMemo, strLoginUserName,
                                                 -1, 0, MyConn, MyComm, MyTrans, Nothing)
 
@@ -1063,7 +1064,7 @@ Public Class FrmVerifyList
                                                     DB.BaseSql.DAT.PayVisaToAccData.ChkAccExchNo(intDefYear, _
                                                                 Val(DataGrid1.Items(i).Cells(3).Text), 0, 0, _
                                                                 0, 0, 0, _
-                                                                intDefYear, 1, 0, 0, _
+                                                                intAcpPayYear, intAcpPayNo, 0, 0, _
                                                                 "0", "", _
                                                                 MyComm, MyConn, MyTrans, 0)
                                                 End If
@@ -1113,7 +1114,7 @@ Public Class FrmVerifyList
                                                     DB.BaseSql.DAT.PayVisaToAccData.ChkAccExchNo(intDefYear, _
                                                                 Val(DataGrid1.Items(i).Cells(3).Text), 0, 0, _
                                                                 0, 0, 0, _
-                                                                intDefYear, intAcpPayNo, 0, 0, _
+                                                                intAcpPayYear, intAcpPayNo, 0, 0, _
                                                                 "0", "", _
                                                                 MyComm, MyConn, MyTrans, 0)
                                                 End If
@@ -1180,7 +1181,7 @@ Public Class FrmVerifyList
 
                                     DB.BaseSql.DAT.BaseAct.UpdateAcmUnitPassFlag(
                                         "actMain", intDefYear, Val(DataGrid1.Items(i).Cells(3).Text), IIf(ChkSelect.Checked = True, "1", "0"), strUnitPassDate, strLoginUserName,
-                                        0, -1, -1, strUpdateMemo, Nothing, Nothing, Nothing, Nothing)
+                                        0, -1, -1, strUpdateMemo, MyConn, MyComm, MyTrans, Nothing)
 
                             End Select
                         End If
@@ -1200,6 +1201,7 @@ Public Class FrmVerifyList
                     ' << 提交資料庫異動 >>
                     MyTrans.Commit()
                     ToolsFun.WebMsgFun.Show("審核成功。")
+                    Call LoadGrid1Data()
 
 
                 Catch ex As Exception

@@ -77,6 +77,8 @@ Public Class PageTests
         page = Web.OpenList("2", "", F("DDLVisaStage", "5"))
         Assert.Equal("1150004,1150004", Site.WordNums(page))
         Assert.Equal("", Site.Box(page, 1))
+        Web.SignIn("2", "")
+        Assert.Equal("1150001,1150001,1150002,1150003,1150005", Site.WordNums(Web.Get("FrmVerifyList.aspx?mod=2&VisaStage=0&OulYear=")))
     End Sub
 
     <Fact>
@@ -164,6 +166,14 @@ Public Class PageTests
         Assert.Equal("1|1|Admin-(代)|1", Db.Query("Select acmPassFlag, acmUnitPassFlag, acmUnitPassUser, acmFinalFlag From actMain Where acmNo=4"))
         Assert.Equal("1|2026/12/16", Db.Query("Select acpPassFlag, acpPassDate From actPay Where acmNo=4"))
         Assert.Equal("1|1|150;1|2|50", Db.Query("Select accExchNo, acvSubNo, acvMoney From accVisaData Order By acvSubNo"))
+
+        ' a second payment, of another year and number: the row's own payment is approved and transferred
+        Db.Query("Insert Into actPay (acmYear, acmNo, acpPayYear, acpPayNo, acpPayMonth, acpPayDay) Values (115, 4, 116, 2, 1, 5);" &
+                 "Insert Into actPayVisa (acmYear, acmNo, acvNo, acpPayYear, acpPayNo, acvSubNo, acvMoney) Values (115, 4, 1, 116, 2, 1, 70)")
+        Web.OpenList("2", "", F("DDLVisaStage", "5", "TBEDate", ""))
+        Web.Post(F(Site.BoxName(0), "on", "TBPassDate", "116/01/06", "BtnSave", "x"))
+        Assert.Equal("1|2026/12/16;1|2027/01/06", Db.Query("Select acpPassFlag, acpPassDate From actPay Where acmNo=4 Order By acpPayNo"))
+        Assert.Equal("2|116|2|70", Db.Query("Select accExchNo, acpPayYear, acpPayNo, acvMoney From accVisaData Where accExchNo=2"))
     End Sub
 
     <Fact>
@@ -189,6 +199,19 @@ Public Class PageTests
         Dim row = Db.Query(check).Split("|"c)
         Assert.Equal("0", row(0))
         Assert.Contains("由" & who & "(Admin)退件。", row(1))
+    End Sub
+
+    <Fact>
+    Public Sub Reject_PaymentOfAnotherYear_PutsItsFlagBack_AndRemovesItsTransfer()
+        Db.Query("Update actPay Set acpPayYear=116, acpPassFlag='1' Where acmNo=2 And acpPayNo=2; Update actPayVisa Set acpPayYear=116 Where acmNo=2 And acpPayNo=2;" &
+                 "Insert Into accVisaData Values (115, 1, 115, 2, 1, 116, 2, 1, 'P2', 'O21', 1000)")
+        Web.OpenList("2", "1", F("DDLVisaStage", "11", "TBEDate", ""))
+        Web.Post(F(Site.BoxName(0), "on", "BtnSave", "x"))
+        Assert.Equal("退件成功。", Web.Alert())
+        Dim row = Db.Query("Select acpPassFlag, acpPassMemo From actPay Where acmNo=2 And acpPayNo=2").Split("|"c)
+        Assert.Equal("0", row(0))
+        Assert.Contains("由會計室(Admin)退件。", row(1))
+        Assert.Equal("", Db.Query("Select * From accVisaData"))
     End Sub
 
     <Fact>
