@@ -689,7 +689,7 @@ Public Class FrmVerifyList
                 Try
                     '-- 設定審核日期
                     acvUnitPassDate = Trim(TBPassDate.Text)
-                    If Trim(acvUnitPassDate <> "") Then
+                    If acvUnitPassDate <> "" Then
                         acvUnitPassDate = ToolsFun.WebDateFun.StrToDate(acvUnitPassDate, 0) & ""
                     End If
                     If acvUnitPassDate = "" Then
@@ -944,7 +944,7 @@ Public Class FrmVerifyList
                                         Case "0"
                                             '-- 設定審核日期
                                             strUnitPassDate = Trim(TBPassDate.Text)
-                                            If Trim(strUnitPassDate <> "") Then
+                                            If strUnitPassDate <> "" Then
                                                 strUnitPassDate = ToolsFun.WebDateFun.StrToDate(strUnitPassDate, 0) & ""
                                             End If
                                             If strUnitPassDate = "" Then
@@ -955,7 +955,7 @@ Public Class FrmVerifyList
                                             Dim LBSecPass As Label = .Items(i).FindControl("LBSecPass")
 
                                             If ChkSelect.Checked = True Then
-                                                If Trim(strUnitPassDate <> "") Then
+                                                If strUnitPassDate <> "" Then
                                                     strUnitPassDate = ToolsFun.WebDateFun.StrToDate(strUnitPassDate, 0) & ""
                                                 End If
                                                 If strUnitPassDate = "" Then
@@ -1009,7 +1009,7 @@ Public Class FrmVerifyList
                                             Dim LBSecPass As Label = .Items(i).FindControl("LBSecPass")
 
                                             If ChkSelect.Checked = True Then
-                                                If Trim(strUnitPassDate <> "") Then
+                                                If strUnitPassDate <> "" Then
                                                     strUnitPassDate = ToolsFun.WebDateFun.StrToDate(strUnitPassDate, 0) & ""
                                                 End If
                                                 If strUnitPassDate = "" Then
@@ -1079,7 +1079,7 @@ Public Class FrmVerifyList
                                             If ChkSelect.Checked = True Then
                                                 '-- 設定審核日期
                                                 strUnitPassDate = Trim(TBPassDate.Text)
-                                                If Trim(strUnitPassDate <> "") Then
+                                                If strUnitPassDate <> "" Then
                                                     strUnitPassDate = ToolsFun.WebDateFun.StrToDate(strUnitPassDate, 0) & ""
                                                 End If
                                                 If strUnitPassDate = "" Then
