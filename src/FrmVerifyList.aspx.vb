@@ -646,7 +646,7 @@ Public Class FrmVerifyList
             Dim intAcvSubNo As Integer = 0
             Dim intAcvSubNo1 As Integer = 0
             Dim intAcpPayYear As Integer = 0
-            Dim strOldFunc As String = ""
+            Dim strAcvTableName As String = ""
             Dim acvUnitPassFlag As Double
             Dim acvSecrearyPassFlag As Double
 
@@ -704,28 +704,28 @@ Public Class FrmVerifyList
                                 acvMainNo2 = -1
                                 intPayNo = 0
                                 strVisaTableName = "actMain"
-                                strOldFunc = "actVisa"
+                                strAcvTableName = "actVisa"
                             Case "2"
                                 acvMainNo = 0
                                 acvMainNo1 = 0
                                 acvMainNo2 = -1
                                 intPayNo = 0
                                 strVisaTableName = "actMain1"
-                                strOldFunc = "actVisa1"
+                                strAcvTableName = "actVisa1"
                             Case "3"
                                 acvMainNo = 0
                                 acvMainNo2 = 0
                                 acvMainNo1 = 0
                                 intPayNo = 0
                                 strVisaTableName = "actMain2"
-                                strOldFunc = "actVisa2"
+                                strAcvTableName = "actVisa2"
                             Case "11", "5"
                                 intAcpPayNo = DataGrid1.Items(i).Cells(6).Text
                                 intAcpPayNo1 = 0
                                 intAcvSubNo = Val(DataGrid1.Items(i).Cells(7).Text)
                                 intAcpPayYear = Val(DataGrid1.Items(i).Cells(5).Text)
                                 strVisaTableName = "actPay"
-                                strOldFunc = "actPayVisa"
+                                strAcvTableName = "actPayVisa"
                             Case "12"
                                 intAcpPayNo = DataGrid1.Items(i).Cells(6).Text
                                 intAcpPayNo1 = DataGrid1.Items(i).Cells(8).Text
@@ -733,7 +733,7 @@ Public Class FrmVerifyList
                                 intAcvSubNo1 = Val(DataGrid1.Items(i).Cells(9).Text)
                                 intAcpPayYear = Val(DataGrid1.Items(i).Cells(5).Text)
                                 strVisaTableName = "actPay1"
-                                strOldFunc = "actPayVisa1"
+                                strAcvTableName = "actPayVisa1"
                         End Select
                         ChkSelect = .Items(i).FindControl("CBdgSelect")
                         If ChkSelect.Visible = True Then
@@ -877,28 +877,28 @@ Public Class FrmVerifyList
                                 acvMainNo2 = -1
                                 intPayNo = 0
                                 strVisaTableName = "actMain"
-                                strOldFunc = "actVisa"
+                                strAcvTableName = "actVisa"
                             Case "2"
                                 acvMainNo = 0
                                 acvMainNo1 = 0
                                 acvMainNo2 = -1
                                 intPayNo = 0
                                 strVisaTableName = "actMain1"
-                                strOldFunc = "actVisa1"
+                                strAcvTableName = "actVisa1"
                             Case "3"
                                 acvMainNo = 0
                                 acvMainNo2 = 0
                                 acvMainNo1 = 0
                                 intPayNo = 0
                                 strVisaTableName = "actMain2"
-                                strOldFunc = "actVisa2"
+                                strAcvTableName = "actVisa2"
                             Case "11", "5"
                                 intAcpPayNo = DataGrid1.Items(i).Cells(6).Text
                                 intAcpPayNo1 = 0
                                 intAcvSubNo = Val(DataGrid1.Items(i).Cells(7).Text)
                                 intAcpPayYear = Val(DataGrid1.Items(i).Cells(5).Text)
                                 strVisaTableName = "actPay"
-                                strOldFunc = "actPayVisa"
+                                strAcvTableName = "actPayVisa"
                             Case "12"
                                 intAcpPayNo = DataGrid1.Items(i).Cells(6).Text
                                 intAcpPayNo1 = DataGrid1.Items(i).Cells(8).Text
@@ -906,7 +906,7 @@ Public Class FrmVerifyList
                                 intAcvSubNo1 = Val(DataGrid1.Items(i).Cells(9).Text)
                                 intAcpPayYear = Val(DataGrid1.Items(i).Cells(5).Text)
                                 strVisaTableName = "actPay1"
-                                strOldFunc = "actPayVisa1"
+                                strAcvTableName = "actPayVisa1"
                         End Select
 
                         '-- 設定初始值
