@@ -104,7 +104,7 @@ Namespace Global.DB.BaseSql.DAT
             Return IIf(parDate & "" = "", DBNull.Value, parDate)
         End Function
 
-        ' 依 UpateAcvPassMoney 的方式執行異動：自開連線時自行提交或還原
+        ' 依 UpdateAcvPassMoney 的方式執行異動：自開連線時自行提交或還原
         Friend Shared Function RunSql(ByVal MyStr As String, ByVal parCn As SqlConnection, ByVal parSqlCm As SqlCommand, ByVal parTrans As SqlTransaction, _
                                       ByVal ParamArray parPars() As SqlParameter) As String
             Dim blnNewConn As Boolean = ChecMSDbCon(parSqlCm, parTrans, parCn)

@@ -1217,7 +1217,7 @@ Public Class FrmVerifyList
         End With
     End Sub
 
-    Private Function UpateAcvPassMoney(ByVal parTableName As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parAcvNo As Integer, _
+    Private Function UpdateAcvPassMoney(ByVal parTableName As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parAcvNo As Integer, _
                                 Optional ByVal parAcvPassMoney As Double = -1, Optional ByVal parAcvPassAdjustMoney As Double = 0, _
                                 Optional ByVal parAcmNo1 As Integer = -1, Optional ByVal parAcvNo1 As Integer = 0, _
                                 Optional ByVal parAcmNo2 As Integer = -1, Optional ByVal parAcvNo2 As Integer = 0, _
@@ -1297,7 +1297,7 @@ Public Class FrmVerifyList
         End Try
     End Function
 
-    Private Function UpateAcpPassMoney(ByVal parTableName As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parAcvNo As Integer, _
+    Private Function UpdateAcpPassMoney(ByVal parTableName As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parAcvNo As Integer, _
                                 Optional ByVal parAcvPassMoney As Double = -1, Optional ByVal parAcvPassAdjustMoney As Double = 0, _
                                 Optional ByVal parAcmNo1 As Integer = -1, Optional ByVal parAcvNo1 As Integer = 0, _
                                 Optional ByVal parAcmNo2 As Integer = -1, Optional ByVal parAcvNo2 As Integer = 0, _
